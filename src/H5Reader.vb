@@ -1720,7 +1720,7 @@ Public Class H5Reader
     End Function
 
     Protected Sub Clean(ByVal datasetId As H5DataSetId, ByVal typeId As H5DataTypeId, _
-                        ByVal spaceId As H5DataSpaceId, ByVal ex As Exception)
+                        ByVal spaceId As H5DataSpaceId, Optional ByVal ex As Exception = Nothing)
         H5D.close(datasetId)
         H5T.close(typeId)
         H5S.close(spaceId)
@@ -1756,7 +1756,7 @@ Public Class H5Reader
 
     Protected Sub Clean(ByVal datasetId As H5DataSetId, ByVal spaceId As H5DataSpaceId, ByVal typeId As H5DataTypeId,
                         ByVal p1 As H5PropertyListId, ByVal p2 As H5PropertyListId, ByVal p3 As H5PropertyListId,
-                        ByVal ex As Exception)
+                        Optional ByVal ex As Exception = Nothing)
         H5D.close(datasetId)
         H5S.close(spaceId)
         H5T.close(typeId)
@@ -1769,7 +1769,7 @@ Public Class H5Reader
 
     Protected Sub Clean(ByVal datasetId As H5DataSetId, hyperslabId As H5DataSpaceId,
                      oldSpaceId As H5DataSpaceId, newSpaceId As H5DataSpaceId,
-                     typeId As H5DataTypeId, xfer As H5PropertyListId, ex As Exception)
+                     typeId As H5DataTypeId, xfer As H5PropertyListId, Optional ex As Exception = Nothing)
         H5D.close(datasetId)
         H5S.close(hyperslabId)
         H5S.close(oldSpaceId)

@@ -177,7 +177,7 @@ Public Class H5Writer
     ''' seperated by "/" characters</param>
     ''' <remarks></remarks>
     Public Sub CreateGroup(ByVal absolutePath As String)
-        If (_log And LogLevels.Attempts) > 0 Then Debug.WriteLine("Make Group: " & absolutePath)
+        If (_log And Log.RecordOperation) > 0 Then Debug.WriteLine("Make Group: " & absolutePath)
         Dim paths() As String, partialPath As String, groupId As H5GroupId
         paths = absolutePath.Split(New Char() {"/"c})
         Call StripEmpty(paths)
@@ -207,7 +207,7 @@ Public Class H5Writer
     ''' will remain the same (at best), at worst, the file size will increase. A solution is to
     ''' re-write (squeeze) the file to a new file object using the <c>Squeeze</c> Sub.</remarks>
     Public Sub Delete(ByVal setOrGroupName As String)
-        If (_log And LogLevels.Attempts) > 0 Then Debug.WriteLine("Delete: " & setOrGroupName)
+        If (_log And Log.RecordOperation) > 0 Then Debug.WriteLine("Delete: " & setOrGroupName)
 
         ' H5L.Delete only removes the link, and the storage stays in the file until Squeeze
         ' rewrites it. A name that does not exist is ignored.
@@ -227,7 +227,7 @@ Public Class H5Writer
         Dim msg As String = "Write Attribute: " & absolutePath & ", " & name
         ' The value is only added to the log message when it is not Nothing.
         If Not value Is Nothing Then msg = msg & ", " & value.ToString
-        If (_log And LogLevels.Attempts) > 0 Then Debug.WriteLine(msg)
+        If (_log And Log.RecordOperation) > 0 Then Debug.WriteLine(msg)
         ' Datasets are checked before groups; a path that is neither throws.
         If ExistsAsDataset(absolutePath) Then
             Dim dataset As H5DataSetId
@@ -396,7 +396,7 @@ Public Class H5Writer
     ''' <param name="values">The Array: </param>
     ''' <remarks></remarks>
     Public Sub WriteArray(Of T)(ByVal DatasetName As String, ByRef values() As T)
-        If (_log And LogLevels.Attempts) > 0 Then Debug.WriteLine("Write: " & DatasetName)
+        If (_log And Log.RecordOperation) > 0 Then Debug.WriteLine("Write: " & DatasetName)
         ' H5D.create fails on a name that is already linked, so any dataset or group of this
         ' name is removed first. Its space stays in the file until Squeeze rewrites it.
         If ExistsAsDataset(DatasetName) Or ExistsAsGroup(DatasetName) Then Delete(DatasetName)
@@ -515,7 +515,7 @@ Public Class H5Writer
     ''' <param name="values">The Array: </param>
     ''' <remarks></remarks>
     Public Sub WriteArray(Of T)(ByVal DatasetName As String, ByRef values(,) As T)
-        If (_log And LogLevels.Attempts) > 0 Then Debug.WriteLine("Write: " & DatasetName)
+        If (_log And Log.RecordOperation) > 0 Then Debug.WriteLine("Write: " & DatasetName)
         If ExistsAsDataset(DatasetName) Or ExistsAsGroup(DatasetName) Then Delete(DatasetName)
 
         Dim chunkSize() As Long
@@ -630,7 +630,7 @@ Public Class H5Writer
     ''' <param name="values">The Array: </param>
     ''' <remarks>Does not support string(,,) datasets</remarks>
     Public Sub WriteArray(Of T)(ByVal DatasetName As String, ByRef values(,,) As T)
-        If (_log And LogLevels.Attempts) > 0 Then Debug.WriteLine("Write: " & DatasetName)
+        If (_log And Log.RecordOperation) > 0 Then Debug.WriteLine("Write: " & DatasetName)
         ' The string check runs before Delete, so a rejected call leaves any existing dataset
         ' in place.
         If (values.GetType Is GetType(String(,,))) Then
@@ -707,7 +707,7 @@ Public Class H5Writer
     Public Sub Create2dExtendibleDataset(ByVal dsetName As String, ByVal type As Type, _
                                             ByVal NumberRowsPerChunk As Integer, ByVal NumberColumnsPerChunk As Integer)
 
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
 
         Dim chunkSize(1) As Long 'set to the desired chunk size -- its rank determines dataset rank
         chunkSize(0) = NumberRowsPerChunk
@@ -766,7 +766,7 @@ Public Class H5Writer
 
     Public Sub Create1dExtendibleStringDataset(ByVal dsetName As String, ByVal NumberElementsPerChunk As Integer, ByVal MaxStringSize As Integer)
 
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
 
 
         Dim chunkSize(0) As Long 'set to the desired chunk size -- its rank determines dataset rank
@@ -808,7 +808,7 @@ Public Class H5Writer
     Public Sub Create2dExtendibleStringDataset(ByVal dsetName As String, ByVal NumberRowsPerChunk As Integer, _
                                                ByVal NumberColumnsPerChunk As Integer, ByVal MaxStringSize As Integer)
 
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
 
         Dim chunkSize(1) As Long 'set to the desired chunk size -- its rank determines dataset rank
         chunkSize(0) = NumberRowsPerChunk
@@ -849,7 +849,7 @@ Public Class H5Writer
 
     Public Sub Create1dExtendibleDataset(ByVal dsetName As String, ByVal type As Type, ByVal NumberElementsPerChunk As Integer)
 
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
 
         ' The requested chunk length is capped by OptimalChunking. Example: 1,000,000 Int32
         ' values (4,000,000 bytes) halve to 250,000 (1,000,000 bytes), so the chunk is 250,000
@@ -917,8 +917,8 @@ Public Class H5Writer
     Public Sub AddStringElements(ByVal dsetName As String, ByRef values() As String, _
                            Optional ByVal elementsToWrite As Integer = -2147483648)
 
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
-        If (_log And LogLevels.Details) > 0 Then
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.SafetyChecks) > 0 Then
             If Not ExistsAsDataset(dsetName) Then
                 Throw New Exception(dsetName & " not found in AddStringElements")
             End If
@@ -991,8 +991,8 @@ Public Class H5Writer
     ''' the dataset. If omitted, or greater than the array length all elements will be written.</param>
     Public Sub AddElements(Of T)(ByVal dsetName As String, ByVal values() As T, _
                            Optional ByVal ElementsToWrite As Integer = Int32.MinValue)
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
-        If (_log And LogLevels.Details) > 0 Then
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.SafetyChecks) > 0 Then
             If Not ExistsAsDataset(dsetName) Then
                 Throw New Exception(dsetName & " not found in AddElements")
             End If
@@ -1059,8 +1059,8 @@ Public Class H5Writer
     ''' error if type and dimensions don't match)</param>
     ''' <remarks></remarks>
     Public Sub AddColumns(Of T)(ByVal dsetName As String, ByVal values(,) As T)
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
-        If (_log And LogLevels.Details) > 0 Then
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.SafetyChecks) > 0 Then
             If Not ExistsAsDataset(dsetName) Then
                 Throw New Exception(dsetName & " not found in AddColumns")
             End If
@@ -1130,8 +1130,8 @@ Public Class H5Writer
     Public Sub AddRows(Of T)(ByVal dsetName As String, ByVal values(,) As T, _
                             Optional ByVal rowsToWrite As Integer = Int32.MinValue)
 
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
-        If (_log And LogLevels.Details) > 0 Then
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.SafetyChecks) > 0 Then
             If Not ExistsAsDataset(dsetName) Then
                 Throw New Exception(dsetName & " not found in AddRows")
             End If
@@ -1141,7 +1141,7 @@ Public Class H5Writer
         Dim DsetDspaceId As H5DataSpaceId = H5D.getSpace(DsetId)
         Dim DsetDims() As Long = H5S.getSimpleExtentDims(DsetDspaceId)
 
-        If (_log And LogLevels.Details) > 0 Then
+        If (_log And Log.SafetyChecks) > 0 Then
             If DsetDims.Rank <> 1 Then
                 Throw New Exception("Incorrect rank for " & dsetName & " in AddRows, only 2d allowed at the moment")
             End If
@@ -1201,8 +1201,8 @@ Public Class H5Writer
     Public Sub AddRows(Of T)(ByVal dsetName As String, ByVal values(,) As T, _
                             ByVal RowsToWrite As Integer, ByVal DstStartRow As Integer)
 
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
-        If (_log And LogLevels.Details) > 0 Then
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.SafetyChecks) > 0 Then
             If Not ExistsAsDataset(dsetName) Then
                 Throw New Exception(dsetName & " not found in AddRows")
             End If
@@ -1271,8 +1271,8 @@ Public Class H5Writer
     Public Sub AddStringRows(ByVal dsetName As String, ByVal values(,) As String, _
     Optional ByVal rowsToWrite As Integer = Int32.MinValue)
 
-        If (_log And LogLevels.Attempts) > 0 Then Debug.Write(dsetName)
-        If (_log And LogLevels.Details) > 0 Then
+        If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
+        If (_log And Log.SafetyChecks) > 0 Then
             If Not ExistsAsDataset(dsetName) Then
                 Throw New Exception(dsetName & " not found in AddColumns")
             End If
@@ -1337,7 +1337,7 @@ Public Class H5Writer
 #End Region
 
     Public Sub Flush()
-        If (_log And LogLevels.Attempts) > 0 Then
+        If (_log And Log.RecordOperation) > 0 Then
             Debug.WriteLine("Flush " & _HDF5File)
         End If
         ' GLOBAL scope flushes the whole virtual file, including any files mounted in it,
