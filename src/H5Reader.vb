@@ -411,9 +411,9 @@ Public Class H5Reader
         For i = 0 To numElements - 1
             ' Links are visited by index in name order, and only those that point to groups are
             ' kept. info.nLinks counts every link type, so datasets are skipped, not miscounted.
-            Dim objInfo As H5ObjectInfo = H5O.getInfoByIndex(FileId, absolutePath, H5IndexType.NAME, H5IterationOrder.INCREASING, i)
+            Dim objInfo As H5ObjectInfo = H5O.getInfoByIndex(groupId, ".", H5IndexType.NAME, H5IterationOrder.INCREASING, i)
             If objInfo.objectType = H5ObjectType.GROUP Then
-                names.Add(H5L.getNameByIndex(FileId, absolutePath, H5IndexType.NAME, H5IterationOrder.INCREASING, i))
+                names.Add(H5L.getNameByIndex(groupId, ".", H5IndexType.NAME, H5IterationOrder.INCREASING, i))
             End If
         Next
         H5G.close(groupId)
@@ -442,9 +442,9 @@ Public Class H5Reader
         For i = 0 To numElements - 1
             ' This mirrors GetGroupNames but keeps only links to datasets. Subgroups are not
             ' searched.
-            Dim objInfo As H5ObjectInfo = H5O.getInfoByIndex(FileId, absolutePath, H5IndexType.NAME, H5IterationOrder.INCREASING, i)
+            Dim objInfo As H5ObjectInfo = H5O.getInfoByIndex(groupId, ".", H5IndexType.NAME, H5IterationOrder.INCREASING, i)
             If objInfo.objectType = H5ObjectType.DATASET Then
-                names.Add(H5L.getNameByIndex(FileId, absolutePath, H5IndexType.NAME, H5IterationOrder.INCREASING, i))
+                names.Add(H5L.getNameByIndex(groupId, ".", H5IndexType.NAME, H5IterationOrder.INCREASING, i))
             End If
         Next
         H5G.close(groupId)
