@@ -14,6 +14,7 @@ Public Class H5IndexedCache1D(Of T As Structure)
 
 	Sub New(ByVal filename As String)
 		_filename = filename
+		_filedate = IO.File.GetLastWriteTime(_filename)
 		_info = New H5RowCache(Of Int32)(filename)
 		_values = New H5Cache1D(Of T)(filename)
 		_infoValueMap = New Dictionary(Of String, String)

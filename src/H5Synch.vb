@@ -80,13 +80,13 @@ Public Class H5Synch(Of T As Structure)
                 Return ch.GetLine(colIdx)
             End If
         End If
-        chunkTempStart = Math.Floor(colIdx / ncols)
+        chunkTempStart = Math.Floor(colIdx / ncols) * ncols
         chunkTempWidth = Math.Min(dims(1) - chunkTempStart, ncols)
 
-        Dim buf(nrows, chunkTempWidth) As T
+        Dim buf(nrows - 1, chunkTempWidth - 1) As T
 
         SyncLock _h5Lock
-            _h5r.ReadColumns(dset, chunkTempStart, buf)
+            _h5r.ReadColumns(dset, chunkTempStart, chunkTempWidth, buf)
         End SyncLock
 
 
@@ -101,11 +101,23 @@ Public Class H5Synch(Of T As Structure)
         Next
         ch = New Chunk2D(Of T)(lc, chunkTempStart)
         Dim chunkIdx As Integer = Math.Floor(colIdx / ncols)
+        _cache.GetOrAdd(dset, Function(key) New ConcurrentDictionary(Of Integer, Chunk2D(Of T))).TryAdd(chunkIdx, ch)
         Return ch.GetLine(colIdx)
     End Function
 
+    ''' <summary>
+    ''' Reads the block of rows that holds the row. Rows are not kept in _cache, which holds columns.
+    ''' </summary>
     Public Function GetRow(fn As String, dset As String, colIdx As Integer) As T()
-        Throw New NotImplementedException
+        Dim chksz = ReadLoadChunks(dset)
+        Dim dims = ReadLoadDims(dset)
+        If dims.Count <> 2 OrElse chksz.Count <> 2 Then Throw New Exception("Only 2D Datasets are currently supported.")
+        Dim rowStart As Integer = Math.Floor(colIdx / chksz(0)) * chksz(0)
+        Dim buf(,) As T = Nothing
+        SyncLock _h5Lock
+            _h5r.ReadRows(dset, rowStart, Math.Min(dims(0) - rowStart, chksz(0)), buf)
+        End SyncLock
+        Return Chunk2D(Of T).ParseRows(buf, rowStart).GetLine(colIdx)
     End Function
 
     Private _cache As New ConcurrentDictionary(Of String, ConcurrentDictionary(Of Integer, Chunk2D(Of T)))

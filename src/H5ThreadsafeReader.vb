@@ -7,6 +7,7 @@ Public Class H5ThreadsafeReader
     Implements IDisposable
     Private _h5r As H5Reader
     Private _mutex As Threading.Mutex
+    Private _ownsMutex As Boolean
 
 #Region "Constructor"
     ''' <summary>
@@ -15,6 +16,7 @@ Public Class H5ThreadsafeReader
     Sub New(filename As String)
         _h5r = New H5Reader(filename)
         _mutex = New Threading.Mutex
+        _ownsMutex = True
     End Sub
     ''' <summary>
     ''' With a shared mutex, opening the file goes through Guard, so it cannot overlap calls made by
@@ -67,11 +69,12 @@ Public Class H5ThreadsafeReader
 
     ''' <summary>
     ''' The reader is disposed under the lock, so it is not closed while another thread is using it.
-    ''' The mutex is disposed afterwards because Guard still needs it.
+    ''' The reader's own mutex is disposed afterwards because Guard still needs it; a mutex that was
+    ''' passed in is shared with other readers and is left to its owner.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Guard(Sub() _h5r.Dispose)
-        _mutex.Dispose()
+        If _ownsMutex Then _mutex.Dispose()
     End Sub
 #End Region
 
