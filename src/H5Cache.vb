@@ -74,8 +74,8 @@ Public MustInherit Class H5Cache(Of T As Structure, ChunkType As Chunk(Of T))
     End Property
 
     ''' <summary>
-    ''' H5ThreadsafeCache's rule: past the blocks that CacheSizePerDataset allows, the least
-    ''' recently read share CACHE_EVICTION_FRAC of them is dropped.
+    ''' H5ThreadsafeCache's rule: once a dataset holds more blocks than CacheSizePerDataset allows,
+    ''' the least recently read CACHE_EVICTION_FRAC of them are dropped.
     ''' </summary>
     Protected Sub CleanIfNeeded(ByVal dsetIndex As Integer)
         Dim blocks As Dictionary(Of Integer, ChunkType) = Cache(dsetIndex)

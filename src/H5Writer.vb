@@ -923,7 +923,7 @@ Public Class H5Writer
                 Throw New Exception(dsetName & " not found in AddStringElements")
             End If
         End If
-        ' The existence check above only runs with Details logging. Otherwise a missing name
+        ' The existence check above only runs with safety checks on. Otherwise a missing name
         ' fails in H5D.open.
         Dim DsetId As H5DataSetId = H5D.open(FileId, dsetName)
         Dim DsetDtypeId As H5DataTypeId = H5D.getType(DsetId)

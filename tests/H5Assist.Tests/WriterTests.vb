@@ -187,6 +187,7 @@ Public Class WriterTests
 
             Assert.Equal("Incorrect Type in /g/rows.", Assert.Throws(Of Exception)(Sub() writer.AddRows("/g/rows", New Double(,) {{1}})).Message)
             Assert.Equal("Incorrect Type in /elements.", Assert.Throws(Of Exception)(Sub() writer.AddElements("/elements", New Integer() {1})).Message)
+            Assert.Equal("/none not found in AddRows", Assert.Throws(Of Exception)(Sub() writer.AddRows("/none", New Single(,) {{1}})).Message)
             Assert.Equal("Incorrect Type in /columns.", Assert.Throws(Of Exception)(Sub() writer.AddColumns("/columns", New Long(,) {{1}})).Message)
         End Using
     End Sub
