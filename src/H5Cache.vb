@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Single-reader sibling of H5ThreadsafeCache. Built on an H5Reader it reads through that reader;
 ''' built on a file name it opens a reader for each read. The i-th dictionary in Cache holds the
@@ -22,12 +20,12 @@ Public MustInherit Class H5Cache(Of T As Structure, ChunkType As Chunk(Of T))
     Protected Sub New(ByVal h5r As H5Reader)
         _h5r = h5r
         _filename = h5r.Filename
-        _filedate = File.GetLastWriteTime(_filename)
+        _filedate = IO.File.GetLastWriteTime(_filename)
     End Sub
 
     Protected Sub New(ByVal filename As String)
         _filename = filename
-        _filedate = File.GetLastWriteTime(_filename)
+        _filedate = IO.File.GetLastWriteTime(_filename)
         _openFileOnDemand = True
     End Sub
 
@@ -90,7 +88,7 @@ Public MustInherit Class H5Cache(Of T As Structure, ChunkType As Chunk(Of T))
     End Sub
 
     Public Sub VerifyFileDate() Implements IH5Cache.VerifyFileDate
-        If File.GetLastWriteTime(_filename) <> _filedate Then Clear()
+        If IO.File.GetLastWriteTime(_filename) <> _filedate Then Clear()
     End Sub
 
     ''' <summary>
@@ -99,6 +97,6 @@ Public MustInherit Class H5Cache(Of T As Structure, ChunkType As Chunk(Of T))
     Public Sub Clear() Implements IH5Cache.Clear
         Cache.Clear()
         _datasetParameters.Clear()
-        _filedate = File.GetLastWriteTime(_filename)
+        _filedate = IO.File.GetLastWriteTime(_filename)
     End Sub
 End Class

@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 ''' <summary>
 ''' Single-reader sibling of H5ThreadsafeCache2D: caches blocks of rows or columns of 2D datasets.
 ''' </summary>
@@ -18,7 +16,7 @@ Public MustInherit Class H5Cache2D(Of T As Structure)
                                       ByVal itemIndex As Integer) As T()
 
     Protected Overrides Function ComputeBytesPerChunk(ByVal chunkDims() As Long) As Integer
-        Return CInt(chunkDims(0) * chunkDims(1)) * Marshal.SizeOf(CObj(Activator.CreateInstance(Of T)))
+        Return CInt(chunkDims(0) * chunkDims(1)) * Runtime.InteropServices.Marshal.SizeOf(CObj(Activator.CreateInstance(Of T)))
     End Function
 
     Protected Overrides Function GetNumDimensionsExpected() As Integer

@@ -1,6 +1,5 @@
 ' Stand-in for the Windows-only HDF5DotNet wrapper: its id, array, enum, info and exception types,
 ' laid out as Debian's HDF5 1.10 C library (package libhdf5-103-1) expects them.
-Imports System.Runtime.InteropServices
 
 ''' <summary>A native hid_t, 64 bits wide in HDF5 1.10.</summary>
 Public MustInherit Class H5Id

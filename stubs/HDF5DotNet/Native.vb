@@ -1,7 +1,5 @@
 ' Stand-in for the Windows-only HDF5DotNet wrapper: the entry points of Debian's HDF5 1.10 C library
 ' (package libhdf5-103-1) that the H5* classes of this folder call. The C library does the real work.
-Imports System.Runtime.InteropServices
-Imports System.Text
 
 Friend Module Native
     Friend Const Library As String = "libhdf5_serial.so.103"

@@ -1,5 +1,3 @@
-Imports System.Threading
-
 ''' <summary>
 ''' C1 to C10: the caches and thread-safe readers over small chunked datasets, so that a read
 ''' crosses several blocks and the last block is short.
