@@ -211,7 +211,7 @@ Public Class H5Writer
 
         ' H5L.Delete only removes the link, and the storage stays in the file until Squeeze
         ' rewrites it. A name that does not exist is ignored.
-        If H5L.Exists(FileId, setOrGroupName) Then H5L.Delete(FileId, setOrGroupName)
+        If ExistsAsDataset(setOrGroupName) Or ExistsAsGroup(setOrGroupName) Then H5L.Delete(FileId, setOrGroupName)
 
 
     End Sub
@@ -935,7 +935,7 @@ Public Class H5Writer
         ReDim Dims(nDims - 1)
         ' Int32.MinValue, the default written above as -2147483648, means write the whole
         ' array.
-        If elementsToWrite = Int32.MinValue Then Dims(0) = values.GetLength(0) Else Dims(0) = elementsToWrite
+        If elementsToWrite = Int32.MinValue Then Dims(0) = values.GetLength(0) Else Dims(0) = Math.Min(elementsToWrite, values.GetLength(0))
         Dim DspId As H5DataSpaceId = H5S.create_simple(nDims, Dims)
 
 
@@ -1162,7 +1162,7 @@ Public Class H5Writer
         ReDim Dims(nDims - 1)
         ' Trimming rows works because rows are contiguous in row-major memory, so a memory
         ' space of Dims(0) x Dims(1) takes the leading rows of values.
-        If rowsToWrite = Int32.MinValue Then Dims(0) = values.GetLength(0) Else Dims(0) = rowsToWrite
+        If rowsToWrite = Int32.MinValue Then Dims(0) = values.GetLength(0) Else Dims(0) = Math.Min(rowsToWrite, values.GetLength(0))
         Dims(1) = values.GetLength(1)
         Dim DspId As H5DataSpaceId = H5S.create_simple(nDims, Dims)
 
@@ -1206,6 +1206,9 @@ Public Class H5Writer
             If Not ExistsAsDataset(dsetName) Then
                 Throw New Exception(dsetName & " not found in AddRows")
             End If
+        End If
+        If RowsToWrite > values.GetLength(0) Then
+            Throw New Exception("Err: You're trying to write more rows than your array contains.")
         End If
         Dim DsetId As H5DataSetId = H5D.open(FileId, dsetName)
         Dim DsetDtypeId As H5DataTypeId = H5D.getType(DsetId)
@@ -1287,7 +1290,7 @@ Public Class H5Writer
         Dim Dims() As Long
         ReDim Dims(nDims - 1)
         ' As in AddRows, a smaller count writes only the leading rows of values.
-        If rowsToWrite = Int32.MinValue Then Dims(0) = values.GetLength(0) Else Dims(0) = rowsToWrite
+        If rowsToWrite = Int32.MinValue Then Dims(0) = values.GetLength(0) Else Dims(0) = Math.Min(rowsToWrite, values.GetLength(0))
         Dims(1) = values.GetLength(1)
         Dim DspId As H5DataSpaceId = H5S.create_simple(nDims, Dims)
 
