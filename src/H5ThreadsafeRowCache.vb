@@ -15,9 +15,12 @@ Public Class H5ThreadsafeRowCache(Of T As Structure)
     ''' Registers the dataset on first use, so callers can ask by name without adding it first.
     ''' </summary>
     Public Function EnsureGetRow(dataset As String, readRow As Integer) As T()
-        If Not Datasets.Contains(dataset) Then
-            AddDataset(dataset)
-        End If
+        ' One lock around the check and the add, so two threads cannot both register the dataset.
+        SyncLock _datasetParameters
+            If Not Datasets.Contains(dataset) Then
+                AddDataset(dataset)
+            End If
+        End SyncLock
         Return Item(GetIndex(dataset), readRow)
     End Function
 
@@ -47,36 +50,40 @@ Public Class H5ThreadsafeRowCache(Of T As Structure)
         Dim cIndex As Integer = Me.ChunkIndex(chunkD, rowIndex)
         Dim chunk As Chunk2D(Of T) = Nothing
 
-        '+ If we successfully get the chunk.
-        If Cache(dsetIndex).TryGetValue(cIndex, chunk) Then
-            Return chunk.GetLine(rowIndex)
-        Else
-            Dim chunkToCache As Chunk2D(Of T)
-            Dim dsetName As String = _datasetParameters(dsetIndex).Name
-            Dim chunkStartRow As Integer = (cIndex * chunkHeight)
-            Dim chunkHeightParameter As Integer
-            Dim dim0length As Integer = height - chunkStartRow
-            ' The last block can be short: height 250, chunk height 100, index 2 starts at row 200
-            ' and reads 50 rows.
-            chunkHeightParameter = Math.Min(dim0length, chunkHeight)
+        ' The dataset's block dictionary is locked from the look-up through the read, the add and
+        ' the eviction, so two threads that miss the same block do not both add it.
+        SyncLock Cache(dsetIndex)
+            '+ If we successfully get the chunk.
+            If Cache(dsetIndex).TryGetValue(cIndex, chunk) Then
+                Return chunk.GetLine(rowIndex)
+            Else
+                Dim chunkToCache As Chunk2D(Of T)
+                Dim dsetName As String = _datasetParameters(dsetIndex).Name
+                Dim chunkStartRow As Integer = (cIndex * chunkHeight)
+                Dim chunkHeightParameter As Integer
+                Dim dim0length As Integer = height - chunkStartRow
+                ' The last block can be short: height 250, chunk height 100, index 2 starts at row 200
+                ' and reads 50 rows.
+                chunkHeightParameter = Math.Min(dim0length, chunkHeight)
 
-            Dim chunkData = New T(chunkHeightParameter, width) {}
+                Dim chunkData = New T(chunkHeightParameter, width) {}
 
-            '+ Read H5 data into our data structure.
-            Using fh As H5ThreadsafeReader = New H5ThreadsafeReader(_filename)
-                fh.ReadRows(Of T)(dsetName, chunkStartRow, chunkHeightParameter, chunkData)
-            End Using
+                '+ Read H5 data into our data structure.
+                Using fh As H5ThreadsafeReader = New H5ThreadsafeReader(_filename)
+                    fh.ReadRows(Of T)(dsetName, chunkStartRow, chunkHeightParameter, chunkData)
+                End Using
 
-            ' The start row is passed in so GetLine can take the dataset row index, not the offset
-            ' within the block.
-            chunkToCache = Chunk2D(Of T).ParseRows(chunkData, chunkStartRow)
+                ' The start row is passed in so GetLine can take the dataset row index, not the offset
+                ' within the block.
+                chunkToCache = Chunk2D(Of T).ParseRows(chunkData, chunkStartRow)
 
-            '+ Add it to the cache and clean it if we need to.
-            Me.Cache(dsetIndex).Add(cIndex, chunkToCache)
-            Me.CleanIfNeeded(dsetIndex)
+                '+ Add it to the cache and clean it if we need to.
+                Me.Cache(dsetIndex).Add(cIndex, chunkToCache)
+                Me.CleanIfNeeded(dsetIndex)
 
-            Return chunkToCache.GetLine(rowIndex)
-        End If
+                Return chunkToCache.GetLine(rowIndex)
+            End If
+        End SyncLock
     End Function
 
 #Region "CheckHelpers"

@@ -161,6 +161,38 @@ Public Class CacheTests
     End Sub
 
     <Fact>
+    Public Sub C6_ThreadsafeRowCacheServesSeveralThreads()
+        Dim file As String = PathOf("many.h5")
+        Dim table(399, 10) As Double
+        For r As Integer = 0 To 399
+            For c As Integer = 0 To 10
+                table(r, c) = 11 * r + c
+            Next
+        Next
+        Using writer As New H5Writer(file)
+            writer.Create2dExtendibleDataset("/table", GetType(Double), 8, 11)
+            writer.AddRows("/table", table)
+        End Using
+        For trial As Integer = 1 To 30
+            Dim cache As New H5ThreadsafeRowCache(Of Double)(file)
+            Dim readers(3) As Task
+            For t As Integer = 0 To 3
+                readers(t) = Task.Run(Sub()
+                                          For r As Integer = 0 To 399
+                                              Dim expected(10) As Double
+                                              For c As Integer = 0 To 10
+                                                  expected(c) = 11 * r + c
+                                              Next
+                                              Assert.Equal(expected, cache.EnsureGetRow("/table", r))
+                                          Next
+                                      End Sub)
+            Next
+            Task.WaitAll(readers)
+            Assert.Equal({"/table"}, cache.Datasets)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub C7_CacheCollectionHoldsOneCachePerFileAndType()
         Dim file As String = WriteIndexed()
         Dim other As String = PathOf("other.h5")
