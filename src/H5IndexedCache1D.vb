@@ -58,6 +58,9 @@ Public Class H5IndexedCache1D(Of T As Structure)
 		infoRow = _info.Item(infoDatasetIndex, itemIndex)
 		Dim startInt As Int32 = infoRow(0)  'start line
 		Dim countInt As Int32 = infoRow(1)  'count of items
+		' A row with no values gets an empty array. Its end, start - 1, lies in the chunk before the
+		' start's when the start opens a chunk, so no chunk would be fetched to copy from.
+		If countInt = 0 Then Return New T() {}
 
 		' endInt is inclusive. For example, start 250 with count 200 covers items 250 to 449.
 		Dim endInt As Int32 = startInt + countInt - 1

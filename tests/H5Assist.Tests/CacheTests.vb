@@ -95,7 +95,7 @@ Public Class CacheTests
         Dim file As String = WriteBlocks(offset)
         Using writer As New H5Writer(file, True, False)
             writer.Create2dExtendibleDataset("/info", GetType(Integer), 2, 2)
-            writer.AddRows("/info", New Integer(,) {{1, 2}, {3, 3}, {2, 8}})
+            writer.AddRows("/info", New Integer(,) {{1, 2}, {3, 3}, {2, 8}, {4, 0}})
         End Using
         Return file
     End Function
@@ -111,6 +111,7 @@ Public Class CacheTests
         Assert.Equal({1, 2}, infoRow)
         Assert.Equal({3, 4, 5}, cache.Item(info, values, 1, infoRow))
         Assert.Equal(Enumerable.Range(2, 8), cache.Item(info, values, 2, infoRow))
+        Assert.Empty(cache.Item(info, values, 3, infoRow))
         cache.VerifyFileDate()
         Assert.Equal({"/values"}, cache.ValuesDatasets)
         Thread.Sleep(20)
