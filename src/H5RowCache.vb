@@ -49,7 +49,7 @@ Public Class H5RowCache(Of T As Structure)
 		
 		'get chunk chunk; set random access to chunk (delivery) index
 		Dim nRows As Int32 = Math.Min(dsetWid - startRow, chunkLen)
-		Dim init2Darray(nRows, dsetLen) As T
+		Dim init2Darray(nRows - 1, dsetLen - 1) As T
 		If _openFileOnDemand Then
 			Using h5rTemp = New H5Reader(_filename)
 				h5rTemp.ReadRows(dsetName, startRow, nRows, init2Darray)

@@ -66,7 +66,7 @@ Public Class H5ThreadsafeRowCache(Of T As Structure)
                 ' and reads 50 rows.
                 chunkHeightParameter = Math.Min(dim0length, chunkHeight)
 
-                Dim chunkData = New T(chunkHeightParameter, width) {}
+                Dim chunkData = New T(chunkHeightParameter - 1, width - 1) {}
 
                 '+ Read H5 data into our data structure.
                 Using fh As H5ThreadsafeReader = New H5ThreadsafeReader(_filename)
