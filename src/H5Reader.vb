@@ -170,9 +170,8 @@ Public Class H5Reader
         If ExistsAsDataset(SetOrGroupName) Then
             Dim dsetId As H5DataSetId = H5D.open(FileId, SetOrGroupName)
             ' The attribute's existence is tested before it is opened, so a missing name gives a
-            ' readable message instead of an HDF5 error. The dataset handle stays open when this
-            ' throws.
-            If H5A.exists(dsetId, attributeName) = 0 Then Throw New Exception("Attribute " & attributeName & " DNE.")
+            ' readable message instead of an HDF5 error. The dataset handle is closed first.
+            If H5A.exists(dsetId, attributeName) = 0 Then H5D.close(dsetId) : Throw New Exception("Attribute " & attributeName & " DNE.")
             Dim attrId As H5AttributeId = H5A.openByName(dsetId, ".", attributeName)
             Dim dtypeId As H5DataTypeId = H5A.getType(attrId)
             Dim dspaceId As H5DataSpaceId = H5A.getSpace(attrId)
@@ -188,7 +187,7 @@ Public Class H5Reader
             Return tt
         ElseIf ExistsAsGroup(SetOrGroupName) Then
             Dim gId As H5GroupId = H5G.open(FileId, SetOrGroupName)
-            If H5A.exists(gId, attributeName) = 0 Then Throw New Exception("Attribute " & attributeName & " DNE.")
+            If H5A.exists(gId, attributeName) = 0 Then H5G.close(gId) : Throw New Exception("Attribute " & attributeName & " DNE.")
             Dim attrId As H5AttributeId = H5A.openByName(gId, ".", attributeName)
             Dim dtypeId As H5DataTypeId = H5A.getType(attrId)
             Dim dspaceId As H5DataSpaceId = H5A.getSpace(attrId)
@@ -681,11 +680,12 @@ Public Class H5Reader
         Dim dspaceId As H5DataSpaceId = H5A.getSpace(attributeId)
         Dim dims() As Long = H5S.getSimpleExtentDims(dspaceId)
 
+        If dims.Length <> 1 Then Clean(attributeId, dtypeId, dspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
         RedimIfNecessary(values, dims)
 
-        ' values was just shaped to the attribute's dimensions. RedimIfNecessary throws first when
-        ' the attribute's rank differs from the array's, so this check is a second guard.
+        ' values was just shaped to the attribute's dimensions. A rank that differs from the array's
+        ' was refused above, with the handles closed, so this check is a second guard.
         If H5S.getSimpleExtentNDims(dspaceId) <> values.Rank Then
             Clean(attributeId, dtypeId, dspaceId, New Exception("Incorrect Dimensions in " & SetOrGroupName & "."))
         End If
@@ -732,6 +732,7 @@ Public Class H5Reader
         Dim dspaceId As H5DataSpaceId = H5A.getSpace(attributeId)
         Dim dims() As Long = H5S.getSimpleExtentDims(dspaceId)
 
+        If dims.Length <> 2 Then Clean(attributeId, dtypeId, dspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
         RedimIfNecessary(values, dims)
 
@@ -801,6 +802,7 @@ Public Class H5Reader
         Dim dspaceId As H5DataSpaceId = H5A.getSpace(attributeId)
         Dim hsdims() As Long = H5S.getSimpleExtentDims(dspaceId)
 
+        If hsdims.Length <> 3 Then Clean(attributeId, dtypeId, dspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
         RedimIfNecessary(values, hsdims)
 
@@ -1008,6 +1010,7 @@ Public Class H5Reader
         dataspaceId = H5D.getSpace(datasetId)
         dims = H5S.getSimpleExtentDims(dataspaceId)
 
+        If dims.Length <> 1 Then Clean(datasetId, typeId, dataspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
         RedimIfNecessary(values, dims)
 
@@ -1085,6 +1088,7 @@ Public Class H5Reader
         dataspaceId = H5D.getSpace(datasetId)
         dims = H5S.getSimpleExtentDims(dataspaceId)
 
+        If dims.Length <> 2 Then Clean(datasetId, typeId, dataspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
         RedimIfNecessary(values, dims)
 
@@ -1156,6 +1160,7 @@ Public Class H5Reader
         dataspaceId = H5D.getSpace(datasetId)
         hsdims = H5S.getSimpleExtentDims(dataspaceId)
 
+        If hsdims.Length <> 3 Then Clean(datasetId, typeId, dataspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
         RedimIfNecessary(values, hsdims)
 
@@ -1416,9 +1421,9 @@ Public Class H5Reader
         If Not TypeMatch(Of T)(typeId) Then Clean(datasetId, typeId, dataspace, New Exception("Incorrect Type in " & dsetName & "."))
 
         dims = H5S.getSimpleExtentDims(dataspace)
+        If dims.Length <> 2 Then Clean(datasetId, typeId, dataspace, New Exception("Incorrect rank in MultiReadColumns for " & dsetName))
         Dim numElements As Long = dims(0)
         Dim datasetColumns As Long = dims(1)
-        If dims.Length <> 2 Then Throw New Exception("Incorrect rank in MultiReadColumns for " & dsetName)
         ' Start from an empty selection, so that only the ranges added in the loop below are read.
         H5S.selectNone(dataspace)
         Dim rank As Integer = values.Rank
@@ -1482,7 +1487,7 @@ Public Class H5Reader
         dims = H5S.getSimpleExtentDims(dataspace)
         ' Only 1-d datasets are accepted. Multi-dimensional data goes through ReadRows or
         ' ReadColumns.
-        If dims.Length <> 1 Then Throw New Exception("Incorrect rank in ReadElements for dataset " & dsetName & ". (It's not 1-dimensional)")
+        If dims.Length <> 1 Then Clean(datasetId, typeId, dataspace, New Exception("Incorrect rank in ReadElements for dataset " & dsetName & ". (It's not 1-dimensional)"))
 
         If Not TypeMatch(Of T)(typeId) Then Clean(datasetId, typeId, dataspace, New Exception("Incorrect Type in " & dsetName & "."))
 
@@ -1604,7 +1609,7 @@ Public Class H5Reader
         Dim dataspace As H5DataSpaceId = H5D.getSpace(datasetId)
         Dim typeId As H5DataTypeId = H5D.getType(datasetId)
         dims = H5S.getSimpleExtentDims(dataspace)
-        If dims.Length <> 1 Then Throw New Exception("Incorrect rank in ReadElements for dataset " & dsetName & ". (It's not 1-dimensional)")
+        If dims.Length <> 1 Then Clean(datasetId, typeId, dataspace, New Exception("Incorrect rank in ReadElements for dataset " & dsetName & ". (It's not 1-dimensional)"))
         If Not TypeMatch(Of T)(typeId) Then Clean(datasetId, typeId, dataspace, New Exception("Incorrect Type in " & dsetName & "."))
 
 

@@ -448,6 +448,7 @@ Public Class H5Writer
                 maxStringSize = GetMaxStringSize(sValues)
                 H5T.setSize(datatypeId, maxStringSize) 'sets to the maximum length
             Case Else
+                H5S.close(dataspaceId)
                 Throw New Exception("Type not supported.")
         End Select
 
@@ -563,6 +564,7 @@ Public Class H5Writer
                 maxStringSize = GetMaxStringSize(sValues)
                 H5T.setSize(datatypeId, maxStringSize) 'sets to the maximum length
             Case Else
+                H5S.close(dataspaceId)
                 Throw New Exception("Type not supported.")
         End Select
 
@@ -667,6 +669,7 @@ Public Class H5Writer
             Case GetType(Byte(,,))
                 datatypeId = H5T.copy(H5T.H5Type.NATIVE_UINT8) 'NATIVE_B8??
             Case Else
+                H5S.close(dataspaceId)
                 Throw New Exception("Type not supported.")
         End Select
 
@@ -1007,8 +1010,8 @@ Public Class H5Writer
         Dim DsetDspaceId As H5DataSpaceId = H5D.getSpace(DsetId)
         Dim DsetDims() As Long = H5S.getSimpleExtentDims(DsetDspaceId)
 
-        If DsetDims.Rank <> 1 Then
-            Throw New Exception("Incorrect rank for " & dsetName & " in AddElements, only 1D allowed")
+        If DsetDims.Length <> 1 Then
+            Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect rank for " & dsetName & " in AddElements, only 1D allowed"))
         End If
 
         ' Byte arrays are not accepted here, unlike in AddRows. The dataset type must equal
@@ -1019,7 +1022,7 @@ Public Class H5Writer
             Case GetType(Int32()) : If Not H5T.equal(DsetDtypeId, H5T.copy(H5T.H5Type.NATIVE_INT)) Then Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect Type in " & dsetName & "."))
             Case GetType(Int64()) : If Not H5T.equal(DsetDtypeId, H5T.copy(H5T.H5Type.NATIVE_INT64)) Then Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect Type in " & dsetName & "."))
             Case Else
-                Throw New Exception("Type not supported.")
+                Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Type not supported."))
         End Select
 
         Dim nDims As Integer = values.Rank
@@ -1071,8 +1074,8 @@ Public Class H5Writer
         Dim DsetDspaceId As H5DataSpaceId = H5D.getSpace(DsetId)
         Dim DsetDims() As Long = H5S.getSimpleExtentDims(DsetDspaceId)
 
-        If DsetDims.Rank <> 1 Then
-            Throw New Exception("Incorrect rank for " & dsetName & " in AddColumns, only 2D allowed")
+        If DsetDims.Length <> 2 Then
+            Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect rank for " & dsetName & " in AddColumns, only 2D allowed"))
         End If
 
         Select Case values.GetType
@@ -1081,7 +1084,7 @@ Public Class H5Writer
             Case GetType(Int32(,)) : If Not H5T.equal(DsetDtypeId, H5T.copy(H5T.H5Type.NATIVE_INT)) Then Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect Type in " & dsetName & "."))
             Case GetType(Int64(,)) : If Not H5T.equal(DsetDtypeId, H5T.copy(H5T.H5Type.NATIVE_INT64)) Then Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect Type in " & dsetName & "."))
             Case Else
-                Throw New Exception("Type not supported.")
+                Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Type not supported."))
         End Select
 
         Dim nDims As Integer = values.Rank
@@ -1142,8 +1145,8 @@ Public Class H5Writer
         Dim DsetDims() As Long = H5S.getSimpleExtentDims(DsetDspaceId)
 
         If (_log And Log.SafetyChecks) > 0 Then
-            If DsetDims.Rank <> 1 Then
-                Throw New Exception("Incorrect rank for " & dsetName & " in AddRows, only 2d allowed at the moment")
+            If DsetDims.Length <> 2 Then
+                Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect rank for " & dsetName & " in AddRows, only 2d allowed at the moment"))
             End If
         End If
 
@@ -1154,7 +1157,7 @@ Public Class H5Writer
             Case GetType(Int64(,)) : If Not H5T.equal(DsetDtypeId, H5T.copy(H5T.H5Type.NATIVE_INT64)) Then Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect Type in " & dsetName & "."))
             Case GetType(Byte(,)) : If Not H5T.equal(DsetDtypeId, H5T.copy(H5T.H5Type.NATIVE_UINT8)) Then Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect Type in " & dsetName & "."))
             Case Else
-                Throw New Exception("Type not supported.")
+                Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Type not supported."))
         End Select
 
         Dim nDims As Integer = values.Rank
@@ -1222,7 +1225,7 @@ Public Class H5Writer
             Case GetType(Int64(,)) : If Not H5T.equal(DsetDtypeId, H5T.copy(H5T.H5Type.NATIVE_INT64)) Then Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect Type in " & dsetName & "."))
             Case GetType(Byte(,)) : If Not H5T.equal(DsetDtypeId, H5T.copy(H5T.H5Type.NATIVE_UINT8)) Then Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Incorrect Type in " & dsetName & "."))
             Case Else
-                Throw New Exception("Type not supported.")
+                Clean(DsetId, DsetDtypeId, DsetDspaceId, New Exception("Type not supported."))
         End Select
 
         Dim nDims As Integer = values.Rank
