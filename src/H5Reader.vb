@@ -680,12 +680,15 @@ Public Class H5Reader
         Dim dspaceId As H5DataSpaceId = H5A.getSpace(attributeId)
         Dim dims() As Long = H5S.getSimpleExtentDims(dspaceId)
 
-        If dims.Length <> 1 Then Clean(attributeId, dtypeId, dspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
-        RedimIfNecessary(values, dims)
+        Try
+            RedimIfNecessary(values, dims)
+        Catch ex As Exception
+            Clean(attributeId, dtypeId, dspaceId, ex)
+        End Try
 
-        ' values was just shaped to the attribute's dimensions. A rank that differs from the array's
-        ' was refused above, with the handles closed, so this check is a second guard.
+        ' values was just shaped to the attribute's dimensions. RedimIfNecessary throws first when
+        ' the attribute's rank differs from the array's, so this check is a second guard.
         If H5S.getSimpleExtentNDims(dspaceId) <> values.Rank Then
             Clean(attributeId, dtypeId, dspaceId, New Exception("Incorrect Dimensions in " & SetOrGroupName & "."))
         End If
@@ -732,9 +735,12 @@ Public Class H5Reader
         Dim dspaceId As H5DataSpaceId = H5A.getSpace(attributeId)
         Dim dims() As Long = H5S.getSimpleExtentDims(dspaceId)
 
-        If dims.Length <> 2 Then Clean(attributeId, dtypeId, dspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
-        RedimIfNecessary(values, dims)
+        Try
+            RedimIfNecessary(values, dims)
+        Catch ex As Exception
+            Clean(attributeId, dtypeId, dspaceId, ex)
+        End Try
 
         If H5S.getSimpleExtentNDims(dspaceId) <> values.Rank Then
             Clean(attributeId, dtypeId, dspaceId, New Exception("Incorrect Dimensions in " & SetOrGroupName & "."))
@@ -802,9 +808,12 @@ Public Class H5Reader
         Dim dspaceId As H5DataSpaceId = H5A.getSpace(attributeId)
         Dim hsdims() As Long = H5S.getSimpleExtentDims(dspaceId)
 
-        If hsdims.Length <> 3 Then Clean(attributeId, dtypeId, dspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
-        RedimIfNecessary(values, hsdims)
+        Try
+            RedimIfNecessary(values, hsdims)
+        Catch ex As Exception
+            Clean(attributeId, dtypeId, dspaceId, ex)
+        End Try
 
         If H5S.getSimpleExtentNDims(dspaceId) <> values.Rank Then
             Clean(attributeId, dtypeId, dspaceId, New Exception("Incorrect Dimensions in " & SetOrGroupName & "."))
@@ -1010,9 +1019,12 @@ Public Class H5Reader
         dataspaceId = H5D.getSpace(datasetId)
         dims = H5S.getSimpleExtentDims(dataspaceId)
 
-        If dims.Length <> 1 Then Clean(datasetId, typeId, dataspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
-        RedimIfNecessary(values, dims)
+        Try
+            RedimIfNecessary(values, dims)
+        Catch ex As Exception
+            Clean(datasetId, typeId, dataspaceId, ex)
+        End Try
 
         ' A dataset with zero elements redimensions values to length 0, and nothing is read. The
         ' handles are still closed below.
@@ -1088,9 +1100,12 @@ Public Class H5Reader
         dataspaceId = H5D.getSpace(datasetId)
         dims = H5S.getSimpleExtentDims(dataspaceId)
 
-        If dims.Length <> 2 Then Clean(datasetId, typeId, dataspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
-        RedimIfNecessary(values, dims)
+        Try
+            RedimIfNecessary(values, dims)
+        Catch ex As Exception
+            Clean(datasetId, typeId, dataspaceId, ex)
+        End Try
 
         If H5S.getSimpleExtentNDims(dataspaceId) <> values.Rank Then
             Clean(datasetId, typeId, dataspaceId, New Exception("Incorrect Dimensions in " & dsetName & "."))
@@ -1160,9 +1175,12 @@ Public Class H5Reader
         dataspaceId = H5D.getSpace(datasetId)
         hsdims = H5S.getSimpleExtentDims(dataspaceId)
 
-        If hsdims.Length <> 3 Then Clean(datasetId, typeId, dataspaceId, New Exception("Requested array is dimensioned incorrectly."))
         ' Make sure values is the right size.
-        RedimIfNecessary(values, hsdims)
+        Try
+            RedimIfNecessary(values, hsdims)
+        Catch ex As Exception
+            Clean(datasetId, typeId, dataspaceId, ex)
+        End Try
 
         If H5S.getSimpleExtentNDims(dataspaceId) <> values.Rank Then
             Clean(datasetId, typeId, dataspaceId, New Exception("Incorrect Dimensions in " & dsetName & "."))
