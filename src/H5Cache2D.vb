@@ -16,7 +16,7 @@ Public MustInherit Class H5Cache2D(Of T As Structure)
                                       ByVal itemIndex As Integer) As T()
 
     Protected Overrides Function ComputeBytesPerChunk(ByVal chunkDims() As Long) As Integer
-        Return CInt(chunkDims(0) * chunkDims(1)) * Runtime.InteropServices.Marshal.SizeOf(CObj(Activator.CreateInstance(Of T)))
+        Return CInt(chunkDims(0) * chunkDims(1)) * Runtime.InteropServices.Marshal.SizeOf(Activator.CreateInstance(Of T)())
     End Function
 
     Protected Overrides Function GetNumDimensionsExpected() As Integer

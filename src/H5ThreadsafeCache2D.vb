@@ -15,7 +15,7 @@ Public MustInherit Class H5ThreadsafeCache2D(Of T As Structure)
     ''' size of T.
     ''' </summary>
     Protected Overrides Function ComputeBytesPerChunk(ByVal chunkDims() As Long) As Integer
-        Return CInt(chunkDims(0) * chunkDims(1)) * Marshal.SizeOf(CObj(Activator.CreateInstance(Of T)))
+        Return CInt(chunkDims(0) * chunkDims(1)) * Marshal.SizeOf(Activator.CreateInstance(Of T)())
     End Function
 
     Protected Overrides Function GetNumDimensionsExpected() As Integer

@@ -918,7 +918,7 @@ Public Class H5Writer
     ''' array. If omitted, or greater than the array length all rows will be written.</param>
     ''' <remarks>No longer writes numbers to strings.</remarks>
     Public Sub AddStringElements(ByVal dsetName As String, ByRef values() As String, _
-                           Optional ByVal elementsToWrite As Integer = -2147483648)
+                           Optional ByVal elementsToWrite As Integer = Int32.MinValue)
 
         If (_log And Log.RecordOperation) > 0 Then Debug.Write(dsetName)
         If (_log And Log.SafetyChecks) > 0 Then
@@ -936,8 +936,7 @@ Public Class H5Writer
         Dim nDims As Integer = values.Rank
         Dim Dims() As Long
         ReDim Dims(nDims - 1)
-        ' Int32.MinValue, the default written above as -2147483648, means write the whole
-        ' array.
+        ' Int32.MinValue, the default, means write the whole array.
         If elementsToWrite = Int32.MinValue Then Dims(0) = values.GetLength(0) Else Dims(0) = Math.Min(elementsToWrite, values.GetLength(0))
         Dim DspId As H5DataSpaceId = H5S.create_simple(nDims, Dims)
 
