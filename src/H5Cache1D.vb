@@ -56,8 +56,7 @@ Public Class H5Cache1D(Of T As Structure)
 
 		'Is chunk already cached?
 		Dim cc As Chunk1D(Of T) = Nothing
-		Dim checkCached = Cache(dsetIndex).TryGetValue(chunkIdx, cc)
-		If checkCached Then
+		If Cache(dsetIndex).TryGetValue(chunkIdx, cc) Then
 			'yes, chunk is already cached
 			Return cc.GetItem(itemIndex)
 		End If
@@ -103,8 +102,7 @@ Public Class H5Cache1D(Of T As Structure)
 
 		'Is chunk already cached?
 		Dim cc As Chunk1D(Of T) = Nothing
-		Dim checkCached = Cache(dsetIndex).TryGetValue(chunkIdx, cc)
-		If checkCached Then
+		If Cache(dsetIndex).TryGetValue(chunkIdx, cc) Then
 			'yes, chunk is already cached
 			Return cc.GetLine()
 		End If

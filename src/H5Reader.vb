@@ -476,9 +476,7 @@ Public Class H5Reader
 
         End If
 
-        Dim test As Boolean = True
-        If H5L.Exists(FileId, DatasetName) Then test = False
-        If test Then
+        If Not H5L.Exists(FileId, DatasetName) Then
             Throw New Exception("ERROR: dataset " + DatasetName + " not found in GetNDims.")
         End If
         Dim DatasetId As H5DataSetId = H5D.open(FileId, DatasetName)
@@ -1721,11 +1719,7 @@ Public Class H5Reader
         ' always passes here; the string readers check the layout themselves by reading raw bytes
         ' of H5T.getSize. Any other T throws rather than returning False.
         If requestedType Is GetType(Single) Then
-            Dim test As Boolean = _
-                H5T.equal(typeId, H5T.copy(H5T.H5Type.NATIVE_FLOAT))
-            If test = False Then
-                Return False
-            End If
+            If H5T.equal(typeId, H5T.copy(H5T.H5Type.NATIVE_FLOAT)) = False Then Return False
         ElseIf requestedType Is GetType(Double) Then
             If H5T.equal(typeId, H5T.copy(H5T.H5Type.NATIVE_DOUBLE)) = False Then Return False
         ElseIf requestedType Is GetType(Integer) Then

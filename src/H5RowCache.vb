@@ -37,8 +37,7 @@ Public Class H5RowCache(Of T As Structure)
 
 		'Is chunk already cached?
 		Dim cc As Chunk2D(Of T) = Nothing
-		Dim checkCached = Cache(dsetIndex).TryGetValue(chunkIdx, cc)
-		If checkCached Then
+		If Cache(dsetIndex).TryGetValue(chunkIdx, cc) Then
 			'yes, chunk is already cached
 			Return cc.GetLine(rowIndex)
 		End If

@@ -37,7 +37,7 @@ Public Class H5ThreadsafeCacheCollection
     ''' </summary>
     Public Function GetRowCache(Of T As Structure)(ByVal fn As String) As H5RowCache(Of T)
         SyncLock _fileAccessLock
-            Dim findex As Integer = EnsureAddFile(fn)
+            EnsureAddFile(fn)
 
             Dim tmp As Dictionary(Of Type, Object) = Nothing
             If _rowCaches.TryGetValue(fn, tmp) Then
@@ -67,7 +67,7 @@ Public Class H5ThreadsafeCacheCollection
 
     Public Function GetColumnCache(Of T As Structure)(ByVal fn As String) As H5ColumnCache(Of T)
         SyncLock _fileAccessLock
-            Dim findex As Integer = EnsureAddFile(fn)
+            EnsureAddFile(fn)
 
             Dim tmp As Dictionary(Of Type, Object) = Nothing
             If _columnCaches.TryGetValue(fn, tmp) Then
@@ -97,7 +97,7 @@ Public Class H5ThreadsafeCacheCollection
 
     Public Function GetIndexedCache(Of T As Structure)(ByVal fn As String) As H5IndexedCache1D(Of T)
         SyncLock _fileAccessLock
-            Dim findex As Integer = EnsureAddFile(fn)
+            EnsureAddFile(fn)
 
             Dim tmp As Dictionary(Of Type, Object) = Nothing
             If _indexedCaches.TryGetValue(fn, tmp) Then
