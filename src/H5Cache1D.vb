@@ -114,8 +114,8 @@ Public Class H5Cache1D(Of T As Structure)
 		Dim nItems As Int32 = Math.Min(dsetLen - startItemIdx, chunkLen)
 		Dim init1Darray(nItems - 1) As T
 		If _openFileOnDemand Then
-			Using Rdr2 = New H5Reader(_filename)
-				Rdr2.ReadElements(dsetName, startItemIdx, nItems, init1Darray)
+			Using h5rTemp = New H5Reader(_filename)
+				h5rTemp.ReadElements(dsetName, startItemIdx, nItems, init1Darray)
 			End Using
 		Else
 			_h5r.ReadElements(dsetName, startItemIdx, nItems, init1Darray)

@@ -78,12 +78,12 @@ Public Class H5IndexedCache1D(Of T As Structure)
 		value_lines = New List(Of T())()
 		' Chunks are fetched in ascending order, so value_lines(i) and pKeys(i) belong to chunk
 		' startChunk + i. pKeys holds each chunk's first item index.
-		For iEVAL = startChunk To endChunk
+		For chunkIdx = startChunk To endChunk
 			Dim pStartItem As Int32
-			Dim value_line = _values.GetLineContaining(valuesDatasetIndex, iEVAL, pStartItem)
+			Dim value_line = _values.GetLineContaining(valuesDatasetIndex, chunkIdx, pStartItem)
 			pKeys.Add(pStartItem)
 			value_lines.Add(value_line)
-		Next iEVAL
+		Next chunkIdx
 		ReDim getItemRange(countInt - 1)     'resize & copy to return variable
 
 		' BlockCopy works in bytes, so every offset and length is scaled by the marshalled size of
@@ -116,13 +116,13 @@ Public Class H5IndexedCache1D(Of T As Structure)
 			outByteOffset += nBytes
 
 			'center lines are complete
-			For iEVAL = startChunk + 1 To endChunk - 1
-				value_line = value_lines(iEVAL - startChunk)
+			For chunkIdx = startChunk + 1 To endChunk - 1
+				value_line = value_lines(chunkIdx - startChunk)
 				nItems = value_line.Count
 				nBytes = nItems * nBytesPerItem
 				Buffer.BlockCopy(value_line, 0, getItemRange, outByteOffset, nBytes)
 				outByteOffset += nBytes
-			Next iEVAL
+			Next chunkIdx
 
 			'last line is partial; from idx to endIdx
 			value_line = value_lines.Last()

@@ -57,10 +57,10 @@ Public MustInherit Class H5ThreadsafeCache(Of T As Structure, ChunkType As Chunk
 
         Me._bwSynchronousWork = New BackgroundWorker
 
-        AddHandler _bwSynchronousWork.DoWork, AddressOf DoA  'What to do in the background thread
+        AddHandler _bwSynchronousWork.DoWork, AddressOf DoWork  'What to do in the background thread
         AddHandler _bwSynchronousWork.RunWorkerCompleted, AddressOf Done  'What to do when worker completes its task
     End Sub
-    Private Sub DoA(ByVal ob As Object, ByVal ev As DoWorkEventArgs)
+    Private Sub DoWork(ByVal ob As Object, ByVal ev As DoWorkEventArgs)
     End Sub
     Private Sub Done(ByVal ob As Object, ByVal ev As RunWorkerCompletedEventArgs)
     End Sub

@@ -39,27 +39,27 @@ Public Class H5ThreadsafeCacheCollection
         SyncLock _fileAccessLock
             EnsureAddFile(fn)
 
-            Dim tmp As Dictionary(Of Type, Object) = Nothing
-            If _rowCaches.TryGetValue(fn, tmp) Then
+            Dim typeCaches As Dictionary(Of Type, Object) = Nothing
+            If _rowCaches.TryGetValue(fn, typeCaches) Then
                 Dim ty As Type = GetType(T)
                 Dim foundTypeCache As Object = Nothing
-                If tmp.TryGetValue(ty, foundTypeCache) Then
+                If typeCaches.TryGetValue(ty, foundTypeCache) Then
                     Return DirectCast(foundTypeCache, H5RowCache(Of T))
                 Else
                     ' Add a new cache
                     Dim newRowCache As New H5RowCache(Of T)(fn)
-                    tmp.Add(ty, newRowCache)
+                    typeCaches.Add(ty, newRowCache)
                     _cachesToClear.Add(newRowCache)
                     Return newRowCache
                 End If
 
             Else
-                tmp = New Dictionary(Of Type, Object)
+                typeCaches = New Dictionary(Of Type, Object)
                 Dim ty As Type = GetType(T)
                 Dim newRowCache As New H5RowCache(Of T)(fn)
-                tmp.Add(ty, newRowCache)
+                typeCaches.Add(ty, newRowCache)
                 _cachesToClear.Add(newRowCache)
-                _rowCaches.Add(fn, tmp)
+                _rowCaches.Add(fn, typeCaches)
                 Return newRowCache
             End If
         End SyncLock
@@ -69,28 +69,28 @@ Public Class H5ThreadsafeCacheCollection
         SyncLock _fileAccessLock
             EnsureAddFile(fn)
 
-            Dim tmp As Dictionary(Of Type, Object) = Nothing
-            If _columnCaches.TryGetValue(fn, tmp) Then
+            Dim typeCaches As Dictionary(Of Type, Object) = Nothing
+            If _columnCaches.TryGetValue(fn, typeCaches) Then
                 Dim ty As Type = GetType(T)
                 Dim foundTypeCache As Object = Nothing
-                If tmp.TryGetValue(ty, foundTypeCache) Then
+                If typeCaches.TryGetValue(ty, foundTypeCache) Then
                     Return DirectCast(foundTypeCache, H5ColumnCache(Of T))
                 Else
                     ' Add a new cache
-                    Dim newRowCache As New H5ColumnCache(Of T)(fn)
-                    _cachesToClear.Add(newRowCache)
-                    tmp.Add(ty, newRowCache)
-                    Return newRowCache
+                    Dim newColumnCache As New H5ColumnCache(Of T)(fn)
+                    _cachesToClear.Add(newColumnCache)
+                    typeCaches.Add(ty, newColumnCache)
+                    Return newColumnCache
                 End If
 
             Else
-                tmp = New Dictionary(Of Type, Object)
+                typeCaches = New Dictionary(Of Type, Object)
                 Dim ty As Type = GetType(T)
-                Dim newRowCache As New H5ColumnCache(Of T)(fn)
-                tmp.Add(ty, newRowCache)
-                _cachesToClear.Add(newRowCache)
-                _columnCaches.Add(fn, tmp)
-                Return newRowCache
+                Dim newColumnCache As New H5ColumnCache(Of T)(fn)
+                typeCaches.Add(ty, newColumnCache)
+                _cachesToClear.Add(newColumnCache)
+                _columnCaches.Add(fn, typeCaches)
+                Return newColumnCache
             End If
         End SyncLock
     End Function
@@ -99,28 +99,28 @@ Public Class H5ThreadsafeCacheCollection
         SyncLock _fileAccessLock
             EnsureAddFile(fn)
 
-            Dim tmp As Dictionary(Of Type, Object) = Nothing
-            If _indexedCaches.TryGetValue(fn, tmp) Then
+            Dim typeCaches As Dictionary(Of Type, Object) = Nothing
+            If _indexedCaches.TryGetValue(fn, typeCaches) Then
                 Dim ty As Type = GetType(T)
                 Dim foundTypeCache As Object = Nothing
-                If tmp.TryGetValue(ty, foundTypeCache) Then
+                If typeCaches.TryGetValue(ty, foundTypeCache) Then
                     Return DirectCast(foundTypeCache, H5IndexedCache1D(Of T))
                 Else
                     ' Add a new cache
-                    Dim newRowCache As New H5IndexedCache1D(Of T)(fn)
-                    _cachesToClear.Add(newRowCache)
-                    tmp.Add(ty, newRowCache)
-                    Return newRowCache
+                    Dim newIndexedCache As New H5IndexedCache1D(Of T)(fn)
+                    _cachesToClear.Add(newIndexedCache)
+                    typeCaches.Add(ty, newIndexedCache)
+                    Return newIndexedCache
                 End If
 
             Else
-                tmp = New Dictionary(Of Type, Object)
+                typeCaches = New Dictionary(Of Type, Object)
                 Dim ty As Type = GetType(T)
-                Dim newRowCache As New H5IndexedCache1D(Of T)(fn)
-                _cachesToClear.Add(newRowCache)
-                tmp.Add(ty, newRowCache)
-                _indexedCaches.Add(fn, tmp)
-                Return newRowCache
+                Dim newIndexedCache As New H5IndexedCache1D(Of T)(fn)
+                _cachesToClear.Add(newIndexedCache)
+                typeCaches.Add(ty, newIndexedCache)
+                _indexedCaches.Add(fn, typeCaches)
+                Return newIndexedCache
             End If
         End SyncLock
     End Function
