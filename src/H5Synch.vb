@@ -62,8 +62,7 @@ Public Class H5Synch(Of T As Structure)
 
 
         Dim nrows As Integer = dims(0)
-        ' ncols is the chunk width along dimension 1, not the dataset's column count.
-        Dim ncols As Integer = chksz(1)
+        Dim chunkWidth As Integer = chksz(1)
         'First, just an exclusion of the columns in a chunk that we've already retrieved
         Dim ch As Chunk2D(Of T)
 
@@ -73,15 +72,15 @@ Public Class H5Synch(Of T As Structure)
         Dim ht As ConcurrentDictionary(Of Integer, Chunk2D(Of T)) = Nothing
         If _cache.TryGetValue(dset, ht) Then
             'dset represents a cache
-            Dim indx As Integer = Math.Floor(colIdx / ncols)
+            Dim indx As Integer = Math.Floor(colIdx / chunkWidth)
             ch = Nothing
             If ht.TryGetValue(indx, ch) Then
 
                 Return ch.GetLine(colIdx)
             End If
         End If
-        chunkTempStart = Math.Floor(colIdx / ncols) * ncols
-        chunkTempWidth = Math.Min(dims(1) - chunkTempStart, ncols)
+        chunkTempStart = Math.Floor(colIdx / chunkWidth) * chunkWidth
+        chunkTempWidth = Math.Min(dims(1) - chunkTempStart, chunkWidth)
 
         Dim buf(nrows - 1, chunkTempWidth - 1) As T
 
@@ -100,7 +99,7 @@ Public Class H5Synch(Of T As Structure)
             lc.Add(vv)
         Next
         ch = New Chunk2D(Of T)(lc, chunkTempStart)
-        Dim chunkIdx As Integer = Math.Floor(colIdx / ncols)
+        Dim chunkIdx As Integer = Math.Floor(colIdx / chunkWidth)
         _cache.GetOrAdd(dset, Function(key) New ConcurrentDictionary(Of Integer, Chunk2D(Of T))).TryAdd(chunkIdx, ch)
         Return ch.GetLine(colIdx)
     End Function
@@ -108,16 +107,16 @@ Public Class H5Synch(Of T As Structure)
     ''' <summary>
     ''' Reads the block of rows that holds the row. Rows are not kept in _cache, which holds columns.
     ''' </summary>
-    Public Function GetRow(fn As String, dset As String, colIdx As Integer) As T()
+    Public Function GetRow(fn As String, dset As String, rowIdx As Integer) As T()
         Dim chksz = ReadLoadChunks(dset)
         Dim dims = ReadLoadDims(dset)
         If dims.Count <> 2 OrElse chksz.Count <> 2 Then Throw New Exception("Only 2D Datasets are currently supported.")
-        Dim rowStart As Integer = Math.Floor(colIdx / chksz(0)) * chksz(0)
+        Dim rowStart As Integer = Math.Floor(rowIdx / chksz(0)) * chksz(0)
         Dim buf(,) As T = Nothing
         SyncLock _h5Lock
             _h5r.ReadRows(dset, rowStart, Math.Min(dims(0) - rowStart, chksz(0)), buf)
         End SyncLock
-        Return Chunk2D(Of T).ParseRows(buf, rowStart).GetLine(colIdx)
+        Return Chunk2D(Of T).ParseRows(buf, rowStart).GetLine(rowIdx)
     End Function
 
     Private _cache As New ConcurrentDictionary(Of String, ConcurrentDictionary(Of Integer, Chunk2D(Of T)))
